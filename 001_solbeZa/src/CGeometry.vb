@@ -1915,6 +1915,7 @@ Err_Renamed:
 5:
             blnGeometryHasDangle = False
             SimplifyNorbelor(pInputPolyline)
+            pgeometrycollection = DirectCast(pInputPolyline, IGeometryCollection)
             'if the paths(segments) are ordered such that a from to to point
             'are in direction order - this only tests if the start of the next
             'path/segment is the same as the end point of the last path/segment

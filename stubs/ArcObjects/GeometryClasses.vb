@@ -142,7 +142,7 @@ Namespace ESRI.ArcGIS.Geometry
             Return Make(GeometryType, g, SpatialReference)
         End Function
 
-        Public ReadOnly Property Boundary As IGeometry Implements ITopologicalOperator.Boundary
+        Public Overridable ReadOnly Property Boundary As IGeometry Implements ITopologicalOperator.Boundary
             Get
                 Return Make(TypeOfDimension(Math.Max(0, Dimension - 1)), Run(Function() ToNts().Boundary), SpatialReference)
             End Get
@@ -863,24 +863,54 @@ Namespace ESRI.ArcGIS.Geometry
                 Dim owner = shells.FirstOrDefault(Function(s) Factory.CreatePolygon(s.Shell).Covers(hole.StartPoint))
                 If owner.Shell Is Nothing Then shells.Add((hole, New List(Of Nts.LinearRing))) Else owner.Holes.Add(hole)
             Next
-            Return Factory.CreateMultiPolygon(shells.Select(Function(s) Factory.CreatePolygon(s.Shell, s.Holes.ToArray())).ToArray())
+            Dim result = Factory.CreateMultiPolygon(shells.Select(Function(s) Factory.CreatePolygon(s.Shell, s.Holes.ToArray())).ToArray())
+            Return If(result.IsValid, result, GeometryFixer.Fix(result))
         End Function
 
+        ''' <summary>
+        ''' Takes the polygons' rings; a hole that touches its exterior at one vertex becomes a loop
+        ''' of the exterior ring there, as in ArcObjects.
+        ''' </summary>
         Friend Overrides Sub Assign(ByVal g As Nts.Geometry)
             Parts.Clear()
             For Each p In Components(g).OfType(Of Nts.Polygon)().Where(Function(c) Not c.IsEmpty)
-                AddRing(p.ExteriorRing.Coordinates, True)
-                For Each hole In p.InteriorRings
-                    AddRing(hole.Coordinates, False)
+                Dim shell = Oriented(p.ExteriorRing.Coordinates, True)
+                Dim holes As New List(Of Part)
+                For Each hole In p.InteriorRings.Select(Function(r) Oriented(r.Coordinates, False))
+                    Dim touching = hole.Where(Function(c) shell.Any(Function(s) s.Equals2D(c))).Distinct().ToList()
+                    If touching.Count = 1 Then
+                        shell = StartingAt(shell, touching(0)).Concat(StartingAt(hole, touching(0)).Skip(1)).ToList()
+                    Else
+                        holes.Add(New Ring With {.Points = hole})
+                    End If
                 Next
+                Parts.Add(New Ring With {.Points = shell})
+                Parts.AddRange(holes)
             Next
         End Sub
 
-        Private Sub AddRing(ByVal cs As Nts.Coordinate(), ByVal exterior As Boolean)
+        Private Shared Function Oriented(ByVal cs As Nts.Coordinate(), ByVal exterior As Boolean) As List(Of Nts.Coordinate)
             Dim points = cs.Select(Function(c) c.Copy()).ToList()
             If (NetTopologySuite.Algorithm.Area.OfRingSigned(cs) > 0) <> exterior Then points.Reverse()
-            Parts.Add(New Ring With {.Points = points})
-        End Sub
+            Return points
+        End Function
+
+        ''' <summary>The closed ring's points, rotated to start and end at the point.</summary>
+        Private Shared Function StartingAt(ByVal ring As List(Of Nts.Coordinate), ByVal c As Nts.Coordinate) As List(Of Nts.Coordinate)
+            Dim i = ring.FindIndex(Function(x) x.Equals2D(c))
+            Return ring.Skip(i).Concat(ring.Skip(1).Take(i)).Select(Function(x) x.Copy()).ToList()
+        End Function
+
+        ''' <summary>One path a ring.</summary>
+        Public Overrides ReadOnly Property Boundary As IGeometry
+            Get
+                Dim lines As New Polyline With {.SpatialReference = SpatialReference}
+                For Each p In Parts
+                    lines.AddGeometry(p)
+                Next
+                Return lines
+            End Get
+        End Property
 
         ''' <summary>Closes the rings, removes repeated vertices and self-intersections, and orients the rings; may leave the polygon empty.</summary>
         Public Overrides Sub Simplify()
