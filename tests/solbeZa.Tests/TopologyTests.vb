@@ -50,6 +50,8 @@ Public Class TopologyTests
         Assert.Equal(150, Area(CGeo.SymmetricDiffNorbelor(Box(0, 0, 10, 10), Box(5, 5, 15, 15))))
         Assert.Null(CGeo.DifferenceNorbelor(Box(0, 0, 10, 10), New Polygon))
         Assert.Null(CGeo.SymmetricDiffNorbelor(Nothing, Box(0, 0, 10, 10)))
+        Assert.Null(CGeo.SymmetricDiffNorbelor(Box(0, 0, 10, 10), Line(20, 20, 30, 30)))
+        Assert.Contains("Exiting AlterPrecision w/o fixing the problem!!!", Log())
     End Sub
 
     <Fact>
