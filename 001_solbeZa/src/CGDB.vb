@@ -20,23 +20,20 @@ Public Class CGDB
     ''' <summary>Removes the shapefile strName in strFolder with its side files; a missing one is left alone.</summary>
     Public Sub DeleteShapefile(ByVal pApp As IApplication, ByVal strFolder As String, ByVal strName As String)
         m_CLogMessage.CallingFunction = "solbeZa.CGDB.DeleteShapefile"
-        Try
-            If Not IO.File.Exists(IO.Path.Combine(strFolder, strName & ".shp")) Then Exit Sub
-            Dim pFeatureWorkspace As IFeatureWorkspace = New ShapefileWorkspaceFactory().OpenFromFile(strFolder, 0)
-            DirectCast(pFeatureWorkspace.OpenFeatureClass(strName), IDataset).Delete()
-            m_CLogMessage.LogMessageNew("Deleted " & strName & " in " & strFolder)
-        Catch exc As Exception
-            m_CLogMessage.LogMessageNew("Error: " & exc.Message)
-        End Try
+        If IO.File.Exists(IO.Path.Combine(strFolder, strName & ".shp")) Then DeleteFeatureClass(New ShapefileWorkspaceFactory(), strFolder, strName)
     End Sub
 
     ''' <summary>Removes the feature class strName from the personal geodatabase; a missing one is logged.</summary>
     Public Sub DeleteGDBFeatureClass(ByVal pApp As IApplication, ByVal strGDBPath As String, ByVal strName As String, ByVal strFDataset As String)
         m_CLogMessage.CallingFunction = "solbeZa.CGDB.DeleteGDBFeatureClass"
+        DeleteFeatureClass(New AccessWorkspaceFactory(), strGDBPath, strName)
+    End Sub
+
+    Private Sub DeleteFeatureClass(ByVal pWorkspaceFactory As IWorkspaceFactory, ByVal strPath As String, ByVal strName As String)
         Try
-            Dim pFeatureWorkspace As IFeatureWorkspace = New AccessWorkspaceFactory().OpenFromFile(strGDBPath, 0)
+            Dim pFeatureWorkspace As IFeatureWorkspace = pWorkspaceFactory.OpenFromFile(strPath, 0)
             DirectCast(pFeatureWorkspace.OpenFeatureClass(strName), IDataset).Delete()
-            m_CLogMessage.LogMessageNew("Deleted " & strName & " in " & strGDBPath)
+            m_CLogMessage.LogMessageNew("Deleted " & strName & " in " & strPath)
         Catch exc As Exception
             m_CLogMessage.LogMessageNew("Error: " & exc.Message)
         End Try

@@ -294,7 +294,7 @@ Namespace ESRI.ArcGIS.Carto
         Public Function Clip(ByVal inputTable As Geodatabase.ITable, ByVal useSelectedInput As Boolean, ByVal clipTable As Geodatabase.ITable, ByVal useSelectedClip As Boolean,
                              ByVal tolerance As Double, ByVal outputName As Geodatabase.IFeatureClassName) As Geodatabase.IFeatureClass Implements IBasicGeoprocessor.Clip
             Dim input = DirectCast(inputTable, Geodatabase.ShapefileFeatureClass), clipper = DirectCast(clipTable, Geodatabase.ShapefileFeatureClass)
-            Dim clipArea = GeometryBase.Run(Function() GeometryBase.Factory.BuildGeometry(clipper.Features.Select(Function(f) GeometryBase.Nts(f.Shape))).Union())
+            Dim clipArea = GeometryBase.UnionAll(clipper.Features.Select(Function(f) GeometryBase.Nts(f.Shape)))
             Dim rows = input.Features.Select(Function(f) (Shape:=CType(GeometryBase.Make(input.ShapeType, GeometryBase.Run(Function() GeometryBase.Nts(f.Shape).Intersection(clipArea)), f.Shape.SpatialReference), IGeometry), f.Values)).
                 Where(Function(r) Not r.Shape.IsEmpty).ToList()
             If rows.Count = 0 Then Throw New COMException("The clip features do not intersect the input features.")
@@ -308,8 +308,8 @@ Namespace ESRI.ArcGIS.Carto
             Dim fields = a.Fields.Concat(b.Fields.Select(Function(f) If(a.Fields.Any(Function(g) g.Name = f.Name), Geodatabase.ShapefileFeatureClass.CopyField(f, f.Name & "_1"), f))).ToList()
             Dim noValues = Function(c As Geodatabase.ShapefileFeatureClass) New Object(c.Fields.Length - 1) {}
             Dim pieces As New List(Of (Geometry As Nts.Geometry, Values As Object()))
-            Dim allA = GeometryBase.Run(Function() GeometryBase.Factory.BuildGeometry(a.Features.Select(Function(f) GeometryBase.Nts(f.Shape))).Union())
-            Dim allB = GeometryBase.Run(Function() GeometryBase.Factory.BuildGeometry(b.Features.Select(Function(f) GeometryBase.Nts(f.Shape))).Union())
+            Dim allA = GeometryBase.UnionAll(a.Features.Select(Function(f) GeometryBase.Nts(f.Shape)))
+            Dim allB = GeometryBase.UnionAll(b.Features.Select(Function(f) GeometryBase.Nts(f.Shape)))
             For Each fa In a.Features
                 For Each fb In b.Features
                     pieces.Add((GeometryBase.Run(Function() GeometryBase.Nts(fa.Shape).Intersection(GeometryBase.Nts(fb.Shape))), fa.Values.Concat(fb.Values).ToArray()))

@@ -108,6 +108,11 @@ Namespace ESRI.ArcGIS.Geometry
             End Try
         End Function
 
+        ''' <summary>The union of all the geometries.</summary>
+        Friend Shared Function UnionAll(ByVal geometries As IEnumerable(Of Nts.Geometry)) As Nts.Geometry
+            Return Run(Function() Factory.BuildGeometry(geometries).Union())
+        End Function
+
         ''' <summary>The simple parts of a NetTopologySuite geometry, collections opened.</summary>
         Friend Shared Function Components(ByVal g As Nts.Geometry) As IEnumerable(Of Nts.Geometry)
             If Not TypeOf g Is Nts.GeometryCollection Then Return {g}
@@ -168,7 +173,7 @@ Namespace ESRI.ArcGIS.Geometry
                 all.Add(Nts(g))
                 g = geometries.Next()
             End While
-            Assign(Run(Function() Factory.BuildGeometry(all).Union()))
+            Assign(UnionAll(all))
         End Sub
 
         ''' <summary>The parts left and right of the cutter, each side gathered in one geometry.</summary>
@@ -187,8 +192,8 @@ Namespace ESRI.ArcGIS.Geometry
                     a.Distance(Factory.CreatePoint(inside(p))) < 0.000000001 AndAlso c.Distance(Factory.CreatePoint(inside(p))) > 0.000000001).ToList()
             End If
             Dim right = pieces.ToLookup(Function(p) IsRightOf(c, inside(p)))
-            leftGeom = Make(GeometryType, Run(Function() Factory.BuildGeometry(right(False)).Union()), SpatialReference)
-            rightGeom = Make(GeometryType, Run(Function() Factory.BuildGeometry(right(True)).Union()), SpatialReference)
+            leftGeom = Make(GeometryType, UnionAll(right(False)), SpatialReference)
+            rightGeom = Make(GeometryType, UnionAll(right(True)), SpatialReference)
         End Sub
 
         Private Shared Function IsRightOf(ByVal line As Nts.Geometry, ByVal p As Nts.Coordinate) As Boolean
