@@ -257,7 +257,6 @@ Public Class MapForm
         Else
             pLog(2, "+ Child was opened")
         End If
-        shpChild.FindFirst(shpChild.Extent, "", Nothing, "").MakeEditable()
         If shpChild.Items.Count < 1 Then
             pLog(2, "- No records found in child [T2]")
             processError = True
@@ -265,6 +264,7 @@ Public Class MapForm
         Else
             pLog(2, "+ Records found in child")
         End If
+        shpChild.FindFirst(shpChild.Extent, "", Nothing, "").MakeEditable()
         GIS.FullExtent()
         'Add BasinID Field
         If shpChild.FindField("BASINID") < 0 Then
@@ -318,7 +318,7 @@ Public Class MapForm
             pLog(2, "+ Parent was opened")
         End If
         GIS.FullExtent()
-        If shpChild.Items.Count < 1 Then
+        If shpParent.Items.Count < 1 Then
             pLog(2, "- No records found in parent [T4]")
             processError = True
             Exit Sub
@@ -416,7 +416,6 @@ Public Class MapForm
         Else
             pLog(2, "+ Parent was opened")
         End If
-        shpParent.FindFirst(shpParent.Extent, "", shpA, "").MakeEditable()
         RecordCount = 0
         ' Records are counted by walking the search rather than by Items.Count. The count both
         ' rejects an empty layer and sizes the progress bar.
@@ -433,6 +432,7 @@ Public Class MapForm
         Else
             pLog(2, "+ Records found in parent")
         End If
+        shpParent.FindFirst(shpParent.Extent, "", shpA, "").MakeEditable()
 
         If shpParent.FindField(inpFieldName1) < 0 Then
             shpParent.AddField(inpFieldName1, XGIS_FieldType.gisFieldTypeString, 12, 0)

@@ -14,6 +14,8 @@ Namespace TatukGIS_DK
     Public Enum XGIS_FieldType
         gisFieldTypeString
         gisFieldTypeFloat
+        gisFieldTypeDate
+        gisFieldTypeBoolean
     End Enum
 
     Public Enum XGIS_ShapeType
@@ -125,7 +127,7 @@ Namespace TatukGIS_DK
             Return value
         End Function
 
-        ''' <summary>Converts the value to the field's type, width and decimals.</summary>
+        ''' <summary>Converts the value to the field's type, width and decimals; a date or logical value is kept as it is.</summary>
         Public Sub SetField(ByVal name As String, ByVal value As Object) Implements IXGIS_Shape.SetField
             Dim i As Integer = Layer.FindField(name)
             If i < 0 Then Exit Sub
@@ -135,10 +137,12 @@ Namespace TatukGIS_DK
             ElseIf field.FieldType = XGIS_FieldType.gisFieldTypeString Then
                 Dim text As String = CStr(value)
                 Values(field.Name) = If(text.Length > field.Width, text.Substring(0, field.Width), text)
+            ElseIf field.FieldType <> XGIS_FieldType.gisFieldTypeFloat Then
+                Values(field.Name) = value
             ElseIf CStr(value).Trim() = "" Then
                 Values(field.Name) = Nothing
             Else
-                Values(field.Name) = Math.Round(CDbl(value), field.Decimals)
+                Values(field.Name) = Math.Round(CDbl(value), field.Decimals, MidpointRounding.AwayFromZero)
             End If
         End Sub
 
@@ -218,6 +222,8 @@ Namespace TatukGIS_DK
                 For Each f As DbfField In reader.Fields
                     If f.FieldType = DbfType.Character Then
                         AddField(f.Name, XGIS_FieldType.gisFieldTypeString, f.Length, 0)
+                    ElseIf f.FieldType = DbfType.Date OrElse f.FieldType = DbfType.Logical Then
+                        AddField(f.Name, If(f.FieldType = DbfType.Date, XGIS_FieldType.gisFieldTypeDate, XGIS_FieldType.gisFieldTypeBoolean), f.Length, 0)
                     Else
                         AddField(f.Name, XGIS_FieldType.gisFieldTypeFloat, f.Length, f.NumericScale)
                     End If
@@ -271,8 +277,7 @@ Namespace TatukGIS_DK
         ''' <summary>Writes the layer's shapes of the given type, with every field, to this layer's Path.</summary>
         Public Sub ExportLayer(ByVal layer As IXGIS_LayerVector, ByVal extent As Envelope, ByVal shapeType As XGIS_ShapeType, ByVal query As String, ByVal truncated As Boolean) Implements IXGIS_LayerVector.ExportLayer
             Dim source = DirectCast(layer, XGIS_LayerSHP)
-            Dim dbfFields = source.Fields.Select(Function(f) If(f.FieldType = XGIS_FieldType.gisFieldTypeString,
-                CType(New DbfCharacterField(f.Name, f.Width), DbfField), New DbfNumericDoubleField(f.Name, f.Width, f.Decimals))).ToArray()
+            Dim dbfFields = source.Fields.Select(Function(f) DbfFieldOf(f)).ToArray()
             Dim esriType = If(shapeType = XGIS_ShapeType.gisShapeTypeArc, NetTopologySuite.IO.Esri.ShapeType.PolyLine, NetTopologySuite.IO.Esri.ShapeType.Polygon)
             Using writer = Shapefile.OpenWrite(Path, New Shapefiles.Writers.ShapefileWriterOptions(esriType, dbfFields))
                 For Each shape As XGIS_Shape In source.Items
@@ -286,6 +291,15 @@ Namespace TatukGIS_DK
                 Next
             End Using
         End Sub
+
+        Private Shared Function DbfFieldOf(ByVal f As XGIS_Field) As DbfField
+            Select Case f.FieldType
+                Case XGIS_FieldType.gisFieldTypeString : Return New DbfCharacterField(f.Name, f.Width)
+                Case XGIS_FieldType.gisFieldTypeDate : Return New DbfDateField(f.Name, f.Width)
+                Case XGIS_FieldType.gisFieldTypeBoolean : Return New DbfLogicalField(f.Name, f.Width)
+                Case Else : Return New DbfNumericDoubleField(f.Name, f.Width, f.Decimals)
+            End Select
+        End Function
 
         ''' <summary>Creates a new empty layer file; raises when the file exists.</summary>
         Public Sub Build(ByVal path As String, ByVal extent As Envelope, ByVal shapeType As XGIS_ShapeType) Implements IXGIS_LayerSHP.Build

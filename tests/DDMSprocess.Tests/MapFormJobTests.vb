@@ -47,7 +47,7 @@ Public Class MapFormJobTests
 
     Sub WriteParents()
         Directory.CreateDirectory(dir)
-        WriteShp("parent.shp", {"BASINID", "LU"}, {Box(0, 0, 10, 10), "B1", "R"}, {Box(10, 0, 20, 15), "B2", "C"})
+        WriteShp("parent.shp", {"BASINID", "LU", "SURVEYED", "WET"}, {Box(0, 0, 10, 10), "B1", "R", #5/17/2020#, True}, {Box(10, 0, 20, 15), "B2", "C", #12/1/1999#, False})
     End Sub
 
     <Fact>
@@ -67,7 +67,10 @@ Public Class MapFormJobTests
     Sub SubBasinWritesEachParentArea()
         WriteParents()
         RunJob("B1", "SUBBASIN", "result.dbf", "parent.shp", "", "AREA", "", "", "100", "100", "")
-        Assert.Equal({"100", "150"}, Read("parent.shp").Select(Function(f) CStr(f.Attributes("AREA"))))
+        Dim parents = Read("parent.shp")
+        Assert.Equal({"100", "150"}, parents.Select(Function(f) CStr(f.Attributes("AREA"))))
+        Assert.Equal({#5/17/2020#, #12/1/1999#}, parents.Select(Function(f) CDate(f.Attributes("SURVEYED"))))
+        Assert.Equal({True, False}, parents.Select(Function(f) CBool(f.Attributes("WET"))))
     End Sub
 
     <Fact>
@@ -92,13 +95,24 @@ Public Class MapFormJobTests
         Assert.True(File.Exists(Path.Combine(dir, "result.dbf")))
     End Sub
 
-    <Fact>
-    Sub MissingFilesAreLoggedAndFail()
-        Assert.Contains("- Map file path could not be found", RunJob())
-        Assert.True(File.Exists(Path.Combine(dir, "Tatuk_Fail.txt")))
+    ''' <summary>Runs the job and checks that it logs the line and writes Tatuk_Fail.txt.</summary>
+    Sub AssertFails(logLine As String, ParamArray lines As String())
         File.Delete(Path.Combine(dir, "Tatuk_Fail.txt"))
-        WriteParents()
-        Assert.Contains("- Child file path could not be found", RunJob("B1", "TC", "result.dbf", "parent.shp", "nochild.shp", "LU", "", "", "100", "100", ""))
+        Assert.Contains(logLine, RunJob(lines))
         Assert.True(File.Exists(Path.Combine(dir, "Tatuk_Fail.txt")))
+    End Sub
+
+    <Fact>
+    Sub MissingFilesAndEmptyLayersAreLoggedAndFail()
+        Directory.CreateDirectory(dir)
+        AssertFails("- Map file path could not be found")
+        WriteParents()
+        AssertFails("- Child file path could not be found", "B1", "TC", "result.dbf", "parent.shp", "nochild.shp", "LU", "", "", "100", "100", "")
+        Shapefile.OpenWrite(Path.Combine(dir, "nolines.shp"), New Shapefiles.Writers.ShapefileWriterOptions(ShapeType.PolyLine, New Dbf.Fields.DbfCharacterField("NAME", 4))).Dispose()
+        Shapefile.OpenWrite(Path.Combine(dir, "nobasins.shp"), New Shapefiles.Writers.ShapefileWriterOptions(ShapeType.Polygon, New Dbf.Fields.DbfCharacterField("BASINID", 4))).Dispose()
+        WriteShp("child.shp", {"NAME"}, {Line(1, 1, 4, 5), "a"}, {Line(12, 2, 15, 6), "c"})
+        AssertFails("- No records found in child [T2]", "B1", "TC", "result.dbf", "parent.shp", "nolines.shp", "LU", "", "", "100", "100", "")
+        AssertFails("- No records found in parent [B2]", "B1", "SUBBASIN", "result.dbf", "nobasins.shp", "", "AREA", "", "", "100", "100", "")
+        AssertFails("- No records found in parent [T4]", "B1", "TC", "result.dbf", "nobasins.shp", "child.shp", "LU", "", "", "100", "100", "")
     End Sub
 End Class
