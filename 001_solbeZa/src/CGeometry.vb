@@ -651,9 +651,9 @@ CleanUp:
         Loop
         lngErrTracker = 8
         ' The output type comes from pForBag, the shape of the last feature read, even when that
-        ' shape was skipped as empty. A 0-dimensional shape gives a Point.
+        ' shape was skipped as empty. A 0-dimensional shape gives a Multipoint.
         If pForBag.Dimension = esriGeometryDimension.esriGeometry0Dimension Then
-            pOutGeometry = New Point
+            pOutGeometry = New Multipoint
         ElseIf pForBag.Dimension = esriGeometryDimension.esriGeometry1Dimension Then
             pOutGeometry = New Polyline
         ElseIf pForBag.Dimension = esriGeometryDimension.esriGeometry2Dimension Then

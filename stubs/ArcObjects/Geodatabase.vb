@@ -171,7 +171,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend Sub New(ByVal shpPath As String)
             FilePath = shpPath
             Dim sr As New UnknownCoordinateSystem()
-            sr.SetFalseOriginAndUnits(0, 0, 10000)
+            Dim prj = IO.Path.ChangeExtension(shpPath, ".prj")
+            sr.SetFalseOriginAndUnits(0, 0, If(File.Exists(prj) AndAlso File.ReadAllText(prj).TrimStart().StartsWith("GEOGCS"), 1000000000, 10000))
             Using reader = Shapefile.OpenRead(shpPath)
                 esriType = reader.ShapeType
                 Fields = reader.Fields.ToArray()
@@ -201,16 +202,18 @@ Namespace ESRI.ArcGIS.Geodatabase
                 For Each row In rows
                     writer.Geometry = GeometryBase.Nts(row.Shape)
                     For i = 0 To copies.Length - 1
-                        writer.Fields(i).Value = If(row.Values(i) Is Nothing, Nothing, If(TypeOf copies(i) Is DbfCharacterField, CStr(row.Values(i)), CType(CDbl(row.Values(i)), Object)))
+                        writer.Fields(i).Value = If(row.Values(i) Is Nothing OrElse TypeOf copies(i) Is DbfDateField OrElse TypeOf copies(i) Is DbfLogicalField, row.Values(i), If(TypeOf copies(i) Is DbfCharacterField, CStr(row.Values(i)), CType(CDbl(row.Values(i)), Object)))
                     Next
                     writer.Write()
                 Next
             End Using
         End Sub
 
-        ''' <summary>A new character or numeric field like the given one, under the name.</summary>
+        ''' <summary>A new character, date, logical or numeric field like the given one, under the name.</summary>
         Friend Shared Function CopyField(ByVal f As DbfField, ByVal name As String) As DbfField
             If f.FieldType = DbfType.Character Then Return New DbfCharacterField(name, f.Length)
+            If f.FieldType = DbfType.Date Then Return New DbfDateField(name, f.Length)
+            If f.FieldType = DbfType.Logical Then Return New DbfLogicalField(name, f.Length)
             Return New DbfNumericDoubleField(name, f.Length, f.NumericScale)
         End Function
 
@@ -283,10 +286,13 @@ Namespace ESRI.ArcGIS.Carto
     Public Class BasicGeoprocessor
         Implements IBasicGeoprocessor
 
-        Private Shared Function Output(ByVal outputName As Geodatabase.IFeatureClassName, ByVal fields As IEnumerable(Of DbfField),
+        ''' <summary>Writes the rows into the named feature class, with the input's .prj.</summary>
+        Private Shared Function Output(ByVal input As Geodatabase.ShapefileFeatureClass, ByVal outputName As Geodatabase.IFeatureClassName, ByVal fields As IEnumerable(Of DbfField),
                                        ByVal rows As IEnumerable(Of (Shape As IGeometry, Values As Object()))) As Geodatabase.IFeatureClass
             Dim target = DirectCast(outputName, Geodatabase.FeatureClassName).ShapefilePath()
             Geodatabase.ShapefileFeatureClass.Write(target, outputName.ShapeType, fields.ToArray(), rows)
+            Dim prj = IO.Path.ChangeExtension(input.FilePath, ".prj")
+            If File.Exists(prj) Then File.Copy(prj, IO.Path.ChangeExtension(target, ".prj"), True)
             Return New Geodatabase.ShapefileFeatureClass(target)
         End Function
 
@@ -298,14 +304,14 @@ Namespace ESRI.ArcGIS.Carto
             Dim rows = input.Features.Select(Function(f) (Shape:=CType(GeometryBase.Make(input.ShapeType, GeometryBase.Run(Function() GeometryBase.Nts(f.Shape).Intersection(clipArea)), f.Shape.SpatialReference), IGeometry), f.Values)).
                 Where(Function(r) Not r.Shape.IsEmpty).ToList()
             If rows.Count = 0 Then Throw New COMException("The clip features do not intersect the input features.")
-            Return Output(outputName, input.Fields, rows)
+            Return Output(input, outputName, input.Fields, rows)
         End Function
 
         ''' <summary>Every piece of the union of both inputs, with the attributes of the input features it lies in.</summary>
         Public Function Union(ByVal inputTable As Geodatabase.ITable, ByVal useSelectedInput As Boolean, ByVal overlayTable As Geodatabase.ITable, ByVal useSelectedOverlay As Boolean,
                               ByVal tolerance As Double, ByVal outputName As Geodatabase.IFeatureClassName) As Geodatabase.IFeatureClass Implements IBasicGeoprocessor.Union
             Dim a = DirectCast(inputTable, Geodatabase.ShapefileFeatureClass), b = DirectCast(overlayTable, Geodatabase.ShapefileFeatureClass)
-            Dim fields = a.Fields.Concat(b.Fields.Select(Function(f) If(a.Fields.Any(Function(g) g.Name = f.Name), Geodatabase.ShapefileFeatureClass.CopyField(f, f.Name & "_1"), f))).ToList()
+            Dim fields = a.Fields.Concat(b.Fields.Select(Function(f) If(a.Fields.Any(Function(g) g.Name = f.Name), Geodatabase.ShapefileFeatureClass.CopyField(f, Left(f.Name, 8) & "_1"), f))).ToList()
             Dim noValues = Function(c As Geodatabase.ShapefileFeatureClass) New Object(c.Fields.Length - 1) {}
             Dim pieces As New List(Of (Geometry As Nts.Geometry, Values As Object()))
             Dim allA = GeometryBase.UnionAll(a.Features.Select(Function(f) GeometryBase.Nts(f.Shape)))
@@ -322,7 +328,7 @@ Namespace ESRI.ArcGIS.Carto
             Dim sr = a.Features.Select(Function(f) f.Shape.SpatialReference).FirstOrDefault()
             Dim rows = pieces.Select(Function(p) (Shape:=CType(GeometryBase.Make(esriGeometryType.esriGeometryPolygon, p.Geometry, sr), IGeometry), p.Values)).
                 Where(Function(r) Not r.Shape.IsEmpty).ToList()
-            Return Output(outputName, fields, rows)
+            Return Output(a, outputName, fields, rows)
         End Function
     End Class
 End Namespace

@@ -89,6 +89,13 @@ Namespace ESRI.ArcGIS.Geometry
             Return copy
         End Function
 
+        ''' <summary>The grid's cell, 1 / xyUnits; a tiny value where there are no units.</summary>
+        Friend Function Resolution() As Double
+            Dim falseX, falseY, units As Double
+            If SpatialReference IsNot Nothing AndAlso SpatialReference.HasXYPrecision Then SpatialReference.GetFalseOriginAndUnits(falseX, falseY, units)
+            Return If(units > 0, 1 / units, 0.000000001)
+        End Function
+
         Friend Function NewPoint(ByVal c As Nts.Coordinate) As Point
             Return New Point With {.X = c.X, .Y = c.Y, .SpatialReference = SpatialReference}
         End Function
@@ -174,6 +181,7 @@ Namespace ESRI.ArcGIS.Geometry
                 g = geometries.Next()
             End While
             Assign(UnionAll(all))
+            If TypeOf Me Is Polyline Then Simplify()
         End Sub
 
         ''' <summary>The parts left and right of the cutter, each side gathered in one geometry.</summary>
@@ -216,8 +224,11 @@ Namespace ESRI.ArcGIS.Geometry
             Return Result(Run(Function() ToNts().SymmetricDifference(Nts(other))))
         End Function
 
+        ''' <summary>The union; a polyline's paths joined as Simplify joins them.</summary>
         Public Function Union(ByVal other As IGeometry) As IGeometry Implements ITopologicalOperator.Union
-            Return Result(Run(Function() ToNts().Union(Nts(other))))
+            Dim g = Result(Run(Function() ToNts().Union(Nts(other))))
+            If TypeOf g Is Polyline Then DirectCast(g, Polyline).Simplify()
+            Return g
         End Function
 
         ''' <summary>
@@ -262,8 +273,9 @@ Namespace ESRI.ArcGIS.Geometry
             Return Relate(other, Function(a, b) a.Crosses(b))
         End Function
 
+        ''' <summary>Disjoint beyond the XY tolerance, twice the resolution.</summary>
         Public Function Disjoint(ByVal other As IGeometry) As Boolean Implements IRelationalOperator.Disjoint
-            Return Relate(other, Function(a, b) a.Disjoint(b))
+            Return Relate(other, Function(a, b) Not a.IsWithinDistance(b, 2 * Resolution()))
         End Function
 
         Public Overloads Function Equals(ByVal other As IGeometry) As Boolean Implements IRelationalOperator.Equals
@@ -693,15 +705,16 @@ Namespace ESRI.ArcGIS.Geometry
             Return True
         End Function
 
-        ''' <summary>Thins the vertices of each part by the tolerance (Douglas-Peucker).</summary>
+        ''' <summary>Generalize by the factor times the spatial reference's resolution.</summary>
         Public Sub Weed(ByVal weedTolerance As Double) Implements IPolycurve.Weed
-            For Each p In Parts
-                p.Points = DouglasPeuckerLineSimplifier.Simplify(p.Points.ToArray(), weedTolerance).ToList()
-            Next
+            Generalize(weedTolerance * Resolution())
         End Sub
 
+        ''' <summary>Thins the vertices of each part by the offset (Douglas-Peucker).</summary>
         Public Sub Generalize(ByVal maxAllowableOffset As Double) Implements IPolycurve.Generalize
-            Weed(maxAllowableOffset)
+            For Each p In Parts
+                p.Points = DouglasPeuckerLineSimplifier.Simplify(p.Points.ToArray(), maxAllowableOffset).ToList()
+            Next
         End Sub
 
         Public ReadOnly Property PointCount As Integer Implements IPointCollection.PointCount
@@ -805,14 +818,17 @@ Namespace ESRI.ArcGIS.Geometry
                 Select(Function(c) CType(New Path With {.Points = c.Coordinates.Select(Function(x) x.Copy()).ToList()}, Part)).ToList()
         End Sub
 
-        ''' <summary>Removes repeated vertices and empty parts; paths that cross or touch themselves are split there.</summary>
+        ''' <summary>
+        ''' Removes repeated vertices and empty parts; paths that cross or touch themselves are split
+        ''' there, and paths that meet end to end are joined: one path a connected run.
+        ''' </summary>
         Public Overrides Sub Simplify()
             For Each p In Parts
                 p.Points = WithoutRepeats(p.Points)
             Next
             Parts.RemoveAll(Function(p) p.Points.Count < 2)
             Dim g = ToNts()
-            If Not g.IsSimple Then
+            If Not g.IsSimple OrElse Parts.Count > 1 Then
                 Dim merger As New LineMerger()
                 merger.Add(Run(Function() g.Union()))
                 Assign(Factory.BuildGeometry(merger.GetMergedLineStrings()))

@@ -9,15 +9,16 @@ Public Class GeodatabaseTests
     Inherits Shapes
     ReadOnly folder As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))
 
-    ''' <summary>Writes name.shp of squares given by their lower-left corners and side, with a NAME field, and opens it.</summary>
+    Shared ReadOnly gf As New Nts.GeometryFactory()
+
+    ''' <summary>Writes name.shp of squares given by their lower-left corners and side, with NAME and date fields, and opens it.</summary>
     Function Squares(ByVal name As String, ByVal side As Double, ByVal ParamArray corners() As Double) As IFeatureClass
+        Return Write(name, Enumerable.Range(0, corners.Length \ 2).Select(Function(i) gf.ToGeometry(New Nts.Envelope(corners(2 * i), corners(2 * i) + side, corners(2 * i + 1), corners(2 * i + 1) + side))))
+    End Function
+
+    Function Write(ByVal name As String, ByVal shapes As IEnumerable(Of Nts.Geometry)) As IFeatureClass
         IO.Directory.CreateDirectory(folder)
-        Dim gf As New Nts.GeometryFactory()
-        Dim features = Enumerable.Range(0, corners.Length \ 2).Select(Function(i)
-            Dim x = corners(2 * i), y = corners(2 * i + 1)
-            Dim square = gf.ToGeometry(New Nts.Envelope(x, x + side, y, y + side))
-            Return New Feature(square, New AttributesTable From {{"NAME", name & i}})
-        End Function)
+        Dim features = shapes.Select(Function(g, i) New Feature(g, New AttributesTable From {{"NAME", name & i}, {"SURVEYDATE", #3/1/2020#.AddDays(i)}}))
         Shapefile.WriteAllFeatures(features, IO.Path.Combine(folder, name & ".shp"))
         Dim workspace As IFeatureWorkspace = New ShapefileWorkspaceFactory().OpenFromFile(folder, 0)
         Return workspace.OpenFeatureClass(name)
@@ -39,6 +40,8 @@ Public Class GeodatabaseTests
         Dim row = Squares("row", 1, Enumerable.Range(0, 150).SelectMany(Function(i) {i * 1.0, 0.0}).ToArray())
         Assert.Equal(150, Area(CGeo.ConstructUnionNorbelor2(row.Search(Nothing, False))))
         Assert.Contains("Group 2 of 2 is DONE", Log())
+        Dim points = CGeo.ConstructUnionNorbelor(Write("points", {1, 2, 3, 2}.Select(Function(c) gf.CreatePoint(New Nts.Coordinate(c, c)))).Search(Nothing, False))
+        Assert.Equal(3, DirectCast(points, IPointCollection).PointCount)
     End Sub
 
     <Fact>
@@ -50,6 +53,7 @@ Public Class GeodatabaseTests
             Dim clipped = Read(IO.Path.Combine(folder, "Clipped.shp"))
             Assert.Equal({"input0"}, clipped.Select(Function(f) CStr(f.Attributes("NAME"))))
             Assert.Equal(50, clipped(0).Geometry.Area)
+            Assert.Equal(#3/1/2020#, clipped(0).Attributes("SURVEYDATE"))
             Assert.NotNull(CGeo.GPClip(input, clipper, "Clipped", IO.Path.Combine(folder, "data"), True, "fd"))
             Assert.Single(Read(IO.Path.Combine(folder, "data.mdb", "fd", "Clipped.shp")))
         Next
@@ -66,6 +70,7 @@ Public Class GeodatabaseTests
         Next
         Dim pieces = Read(IO.Path.Combine(folder, "Both.shp"))
         Assert.Equal({"a0|", "a0|b0", "|b0"}, pieces.OrderBy(Function(f) f.Geometry.Centroid.X).Select(Function(f) f.Attributes("NAME") & "|" & f.Attributes("NAME_1")))
+        Assert.Equal({#3/1/2020#, #3/1/2020#}, pieces.Where(Function(f) f.Attributes("NAME_1") = "b0").Select(Function(f) f.Attributes("SURVEYDA_1")))
         Assert.All(pieces, Sub(f) Assert.Equal(50, f.Geometry.Area))
         Assert.NotNull(CGeo.GPUnion(a, b, "Both", IO.Path.Combine(folder, "data"), True))
         Assert.Equal(3, Read(IO.Path.Combine(folder, "data.mdb", "Both.shp")).Length)

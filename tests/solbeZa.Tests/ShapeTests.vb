@@ -76,6 +76,8 @@ Public Class ShapeTests
         Assert.Equal({3.0, 4.0, 3.0, 0.32}, {snapped.X, snapped.Y, distance, Math.Round(along, 9)})
         snapped = CGeo.SnapPointToPolyline(Line(0, 0, 10, 0, 10, 10), Pt(12, 13), distance)
         Assert.Equal({10.0, 10.0}, {snapped.X, snapped.Y})
+        snapped = CGeo.SnapPointToPolyline(Line(0, 0, 10, 7), Pt(2, 6), distance, along)
+        Assert.Equal({4.161, 2.913, 3.7682, 0.4161}, {Math.Round(snapped.X, 4), Math.Round(snapped.Y, 4), Math.Round(distance, 4), Math.Round(along, 4)})
         Dim sharedVertex = CGeo.VertexIntersectNorbelor(Nothing, Line(0, 0, 5, 5, 10, 0), Line(5, 5, 5, 10), SpatialRef)
         Assert.Equal({5.0, 5.0}, {sharedVertex.X, sharedVertex.Y})
         Dim crossing = CGeo.VertexIntersectNorbelor(Nothing, Line(0, 0, 10, 10), Line(0, 10, 10, 0), SpatialRef)

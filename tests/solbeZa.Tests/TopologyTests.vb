@@ -28,6 +28,8 @@ Public Class TopologyTests
         bag.AddGeometry(Box(10, 0, 20, 10))
         bag.AddGeometry(Box(5, 5, 15, 15))
         Assert.Equal(250, Area(CGeo.ConstructUnionBag(bag)))
+        Dim joined = CGeo.UnionNorbelor(Line(0, 0, 5, 0), Line(5, 0, 10, 0))
+        Assert.Equal({1.0, 10.0}, {DirectCast(joined, IGeometryCollection).GeometryCount, DirectCast(joined, IPolyline).Length})
     End Sub
 
     <Fact>
@@ -70,6 +72,7 @@ Public Class TopologyTests
         Dim hull = CGeo.ConvexHullNorbelor(Line(0, 0, 25, 0))
         Assert.Equal(esriGeometryType.esriGeometryPolygon, hull.GeometryType)
         Assert.InRange(Area(hull), 1.0, 1.3)
+        Assert.Equal(2.5, Area(CGeo.ConvexHullNorbelor(Line(0, 0, 5, 0.5, 10, 0))))
         Assert.Null(CGeo.ConvexHullNorbelor(New Polygon))
     End Sub
 
