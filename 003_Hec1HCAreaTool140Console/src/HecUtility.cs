@@ -610,9 +610,9 @@ namespace Hec1HCAreaTool140Console
 		{
 			int index=0;
 			string newName="";
-			// Splits at the first dot, so "a.b.dat" gives "a-new.b.dat"; a name without a dot
+			// Splits at the extension's dot, so "a.b.dat" gives "a.b-new.dat"; a name without a dot
 			// makes Substring throw.
-			index = name.IndexOf(".");
+			index = name.LastIndexOf(".");
 			newName=name.Substring(0,index) + "-new" + name.Substring(index);
 			return newName;
 		}
@@ -626,8 +626,8 @@ namespace Hec1HCAreaTool140Console
 		{
 			int index=0;
 			string newName="";
-			index = name.IndexOf(".");
-			// Everything after the first dot is dropped, e.g. "model.dat" gives "model-log.txt".
+			index = name.LastIndexOf(".");
+			// The extension is dropped, e.g. "model.dat" gives "model-log.txt".
 			newName=name.Substring(0,index) + "-log.txt";
 			return newName;
 		}

@@ -12,7 +12,7 @@ public class HecToolTests
 
     static string Write(string text)
     {
-        var dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+        var dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".run");
         Directory.CreateDirectory(dir);
         var path = Path.Combine(dir, "model.dat");
         File.WriteAllText(path, text);
