@@ -292,6 +292,7 @@ Namespace TatukGIS_DK
             End Using
         End Sub
 
+        ''' <summary>The dbf field of the field's type, width and decimals.</summary>
         Private Shared Function DbfFieldOf(ByVal f As XGIS_Field) As DbfField
             Select Case f.FieldType
                 Case XGIS_FieldType.gisFieldTypeString : Return New DbfCharacterField(f.Name, f.Width)
