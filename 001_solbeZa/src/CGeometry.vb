@@ -227,6 +227,7 @@ Err_Renamed:
                 m_CLogMessage.LogMessageNew("Attempt simplifying input geometry (if).")
                 pTempGeometry = CloneGeometry(pInputGeometry)
                 SimplifyNorbelor(pTempGeometry)
+                pTopoOp2 = DirectCast(pTempGeometry, ITopologicalOperator2)
                 strOperationType = "Buffer"
                 intErrTracker = 9
                 BufferNorbelor = pTopoOp2.Buffer(dblBuffer)
@@ -371,9 +372,10 @@ Err_Renamed:
         Dim pNewGeometry As IGeometry
         Dim pPointColl As IPointCollection
         Dim pNewPoint As IPoint
-        ' Angles step by CInt(360 / n) degrees. 8 vertices give 45° steps from 0 to 315; 7
-        ' vertices give 51° steps from 0 to 306, leaving a 54° gap before 360.
-        dblIncrement = 360 / intNumberofVertices
+        ' Angles step by CInt(360 / n) degrees, at least 1. 8 vertices give 45° steps from 0 to
+        ' 315; 7 vertices give 51° steps from 0 to 306, leaving a 54° gap before 360; more than 360
+        ' vertices give 360 1° steps.
+        dblIncrement = Math.Max(1, 360 / intNumberofVertices)
         ' 4 * Atan(1) is pi, used to convert degrees to radians.
         dblPI = 4 * Math.Atan(1)
         pPointColl = New Polygon
@@ -649,6 +651,7 @@ CleanUp:
             lngErrTracker = 7
             pFeature = pFeatureCursor.NextFeature
         Loop
+70:
         lngErrTracker = 8
         ' The output type comes from pForBag, the shape of the last feature read, even when that
         ' shape was skipped as empty. A 0-dimensional shape gives a Multipoint.
@@ -680,13 +683,13 @@ Err_Renamed:
         m_CLogMessage.CallingFunction = "solbeZa.ConstructUnionNorbelor"
         m_CLogMessage.LogMessageNew("Error: " & Err.Description & ": intErrTracker = " _
                                     & lngErrTracker)
-        ' Only a failure at step 7, reading the next feature, is recovered; the Function jumps to
-        ' 60 and returns pOutGeometry as it stands. Every other error returns Nothing.
+        ' Only a failure at step 7, reading the next feature, is recovered; the Function resumes at
+        ' 70 and returns the union of the shapes read so far. Every other error returns Nothing.
         Select Case lngErrTracker
             Case 7
                 m_CLogMessage.CallingFunction = "solbeZa.ConstructUnionNorbelor"
                 m_CLogMessage.LogMessageNew("Invalid geometry at OID: " & lngCurrentOID)
-                GoTo 60
+                Resume 70
         End Select
     End Function
     ''' <summary>
@@ -877,6 +880,7 @@ CleanUp:
         ConvexHullNorbelor = pTopoOp1.ConvexHull
         If strOperationType = "failed" Then
             Call SimplifyNorbelor(pNewGeometry)
+            pTopoOp1 = DirectCast(pNewGeometry, ITopologicalOperator)
             strOperationType = "ConvexHull"
             ConvexHullNorbelor = pTopoOp1.ConvexHull
         End If
@@ -962,6 +966,7 @@ Err_Renamed:
                     ' copies, since both are passed by reference.
                     SimplifyNorbelor(pGeometry1)
                     SimplifyNorbelor(pGeometry2)
+                    pRelationalOp = DirectCast(pGeometry1, IRelationalOperator)
                     strOperationType = "Crosses"
                     CrossesNorbelor = pRelationalOp.Crosses(pGeometry2)
                 End If
@@ -1026,6 +1031,7 @@ Err_Renamed:
                 If strOperationType = "failed" Then
                     SimplifyNorbelor(pGeometry)
                     SimplifyNorbelor(pCutterPolyline)
+                    pTopoOp1 = DirectCast(pGeometry, ITopologicalOperator)
                     strOperationType = "Cut"
                     pTopoOp1.Cut(pCutterPolyline, pLeftGeometry, pRightGeometry)
                 End If
@@ -1113,6 +1119,7 @@ Err_Renamed:
                     ' both parameters are ByRef.
                     SimplifyNorbelor(pGeometry1)
                     SimplifyNorbelor(pGeometry2)
+                    pTopoOp1 = DirectCast(pGeometry1, ITopologicalOperator)
                     strOperationType = "Difference"
                     DifferenceNorbelor = pTopoOp1.Difference(pGeometry2)
                 End If
@@ -1568,6 +1575,7 @@ Err_Renamed:
                 ' reference.
                 SimplifyNorbelor(pGeometry1)
                 SimplifyNorbelor(pGeometry2)
+                pTopoOp = DirectCast(pGeometry1, ITopologicalOperator)
                 strOperationType = "Intersection"
                 IntersectNorbelor = pTopoOp.Intersect(pGeometry2, ResultDimension)
             End If
@@ -1582,6 +1590,7 @@ Err_Renamed:
                 m_CLogMessage.LogMessageNew("Attempt simplifying input geometries (else).")
                 SimplifyNorbelor(pGeometry1)
                 SimplifyNorbelor(pGeometry2)
+                pTopoOp = DirectCast(pGeometry2, ITopologicalOperator)
                 strOperationType = "Intersection"
                 IntersectNorbelor = pTopoOp.Intersect(pGeometry1, ResultDimension)
             End If
@@ -1593,8 +1602,8 @@ Err_Renamed:
             'only euqal junks of lines and points which jkust appear as one
             SimplifyNorbelor(IntersectNorbelor)
         End If
-        ' blnSucceeded is True whenever no error went unrecovered, even when a retry ran.
-        blnSucceeded = True
+        ' blnSucceeded is True when an intersection came back, even when a retry ran.
+        blnSucceeded = Not IntersectNorbelor Is Nothing
         Exit Function
 Err_Renamed:
         Select Case UCase(strOperationType)
@@ -2452,6 +2461,7 @@ Err_Renamed:
                     ' both parameters are ByRef.
                     SimplifyNorbelor(pGeometry1)
                     SimplifyNorbelor(pGeometry2)
+                    pTopoOp1 = DirectCast(pGeometry1, ITopologicalOperator2)
                     strOperationType = "SymmetricDiff"
                     SymmetricDiffNorbelor = pTopoOp1.SymmetricDifference(pGeometry2)
                 End If
@@ -2753,7 +2763,8 @@ Err_Renamed:
     End Function
     ''' <summary>
     ''' Weeds each part of pInGeometry as its own polygon or polyline and unions the parts back
-    ''' through ConstructUnionBag. Any exception returns Nothing.
+    ''' through ConstructUnionBag, a polygon's interior rings taken out as holes. Any exception
+    ''' returns Nothing.
     ''' </summary>
     Public Function WeedGeometry(ByVal pInGeometry As IGeometry) As IGeometry
         Dim intErrTracker As Integer
@@ -2765,6 +2776,7 @@ Err_Renamed:
             Dim pRing As IRing
             Dim pForCollOut As IGeometryCollection
             Dim pForBagOut As IGeometry
+            Dim pHoleCollOut As IGeometryCollection = New GeometryBag
             Dim pLocalGeometryColl As IGeometryCollection
             Dim pTempFeatGeom As IGeometry
             Dim pOutGeometry As IGeometry
@@ -2793,12 +2805,12 @@ Err_Renamed:
                     intErrTracker = 5
                     pRing = DirectCast(pLocalGeometryColl.Geometry(intLoop), _
                                        IRing)
-                    ' Every ring, exterior or interior, becomes a separate polygon before the
-                    ' union.
+                    ' Every ring, exterior or interior, becomes a separate polygon; the exterior
+                    ' ones are unioned and the interior ones then taken out as holes.
                     pPolygon = RingToPolygon(pRing)
                     intErrTracker = 6
                     pPolygon.Weed(0)
-                    pForCollOut.AddGeometry(pPolygon)
+                    If pRing.IsExterior Then pForCollOut.AddGeometry(pPolygon) Else pHoleCollOut.AddGeometry(pPolygon)
                 Else
                     intErrTracker = 7
                     pPath = DirectCast(pLocalGeometryColl.Geometry(intLoop), _
@@ -2811,6 +2823,7 @@ Err_Renamed:
             Next
             intErrTracker = 9
             pTempFeatGeom = ConstructUnionBag(pForCollOut)
+            If pHoleCollOut.GeometryCount > 0 Then pTempFeatGeom = DifferenceNorbelor(pTempFeatGeom, ConstructUnionBag(pHoleCollOut))
             SimplifyNorbelor(pTempFeatGeom)
             intErrTracker = 10
             m_CLogMessage.CallingFunction = "solbeZa.CGeometry.WeedGeometry"

@@ -22,6 +22,7 @@ Public Class ShapeTests
     Sub Constructions()
         Assert.Equal(Math.Round(200 * Math.Sqrt(2), 2), Math.Round(Area(CGeo.CircleNorbelor(Pt(0, 0), 10, 8)), 2))
         Assert.Null(CGeo.CircleNorbelor(Pt(0, 0), 10, 2))
+        Assert.Equal(Math.Round(180 * Math.Sin(Math.PI / 180) * 100, 2), Math.Round(Area(CGeo.CircleNorbelor(Pt(0, 0), 10, 720)), 2))
         Assert.Contains("Can not create a polygon with less than 3 points", Log())
         Dim envelope As IEnvelope = New Envelope With {.XMin = 1, .YMin = 2, .XMax = 4, .YMax = 6, .SpatialReference = SpatialRef}
         Assert.Equal(12, Area(CGeo.EnvelopeToPolygon(envelope)))

@@ -99,6 +99,9 @@ Public Class TopologyTests
         Dim weeded = CGeo.WeedGeometry(square)
         Assert.Equal(5, DirectCast(weeded, IPointCollection).PointCount)
         Assert.Equal(100, Area(weeded))
+        Dim withHole As IGeometryCollection = Box(0, 0, 10, 10)
+        withHole.AddGeometry(DirectCast(Make(New Polygon, 2, 2, 5, 2, 8, 2, 8, 8, 2, 8, 2, 2), IGeometryCollection).Geometry(0))
+        Assert.Equal(64, Area(CGeo.WeedGeometry(withHole)))
     End Sub
 
     <Fact>
