@@ -117,7 +117,7 @@ namespace Hec1HCAreaTool140Console
 			// The first two characters of each next line have already been consumed by
 			// reader.Read, so they are put back in front of the rest of the line. The null test
 			// never succeeds once nextLines is prepended, so the block ends only through
-			// isEndOfKK.
+			// isEndOfKK, which the end of the file also sets.
 			while ((line = nextLines + reader.ReadLine()) != null && !isEndOfKK)
 			{
 				
@@ -158,12 +158,11 @@ namespace Hec1HCAreaTool140Console
 					}
 				}
 
-				// Peeking two characters ahead is how the block finds where it ends; KK, ZZ or EC
-				// stops it, but the peeked text is carried into line on the next pass.
-				reader.Read(letters, 0, 2); // gets next 2 letter block
-                nextLines = new string(letters);
+				// Peeking two characters ahead is how the block finds where it ends; KK, ZZ, EC or
+				// the end of the file stops it, but the peeked text is carried into line on the next pass.
+                nextLines = new string(letters, 0, reader.Read(letters, 0, 2)); // gets next 2 letter block
                 
-                if (nextLines == "KK" || nextLines == "ZZ" || nextLines == "EC")
+                if (nextLines == "KK" || nextLines == "ZZ" || nextLines == "EC" || nextLines == "")
                     isEndOfKK = true;
 
 				
@@ -222,14 +221,14 @@ namespace Hec1HCAreaTool140Console
 					if (tokens[i].Substring(0, 2) == "KK")
 					{
 						// Card fields are fixed-width: the ID sits in columns 3 through 8, and a
-						// line shorter than 8 characters throws here.
-						myBasinName = tokens[i].Substring(2, 6).Trim();
+						// line shorter than 8 characters is padded with blanks first.
+						myBasinName = tokens[i].PadRight(8).Substring(2, 6).Trim();
 					}
 					else if (tokens[i].Substring(0, 2) == "BA")
 					{
-						// The BA area is read from the first 6-wide field and converted with the
-						// current culture; text that is not a number throws.
-						myBasinArea = System.Convert.ToDouble(tokens[i].Substring(2, 6).Trim());
+						// The BA area is read from the first 6-wide field and converted with a
+						// dot as the decimal point; text that is not a number throws.
+						myBasinArea = System.Convert.ToDouble(tokens[i].PadRight(8).Substring(2, 6).Trim(), System.Globalization.CultureInfo.InvariantCulture);
 					}
 				}
 
@@ -270,7 +269,7 @@ namespace Hec1HCAreaTool140Console
 				{
 					if (tokens[i].Substring(0, 2) == "KK")
 					{
-						myRouteName = tokens[i].Substring(2, 6).Trim();
+						myRouteName = tokens[i].PadRight(8).Substring(2, 6).Trim();
 					}
 				}
 
@@ -331,13 +330,13 @@ namespace Hec1HCAreaTool140Console
 				{
 					if (tokens[i].Substring(0, 2) == "KK")
 					{
-						myCombineName = tokens[i].Substring(2, 6).Trim();
+						myCombineName = tokens[i].PadRight(8).Substring(2, 6).Trim();
 					}
 					else if (tokens[i].Substring(0, 2) == "HC")
 					{
 						// NQ has to fit in Int16; a value of zero or a missing one means nothing
 						// is popped.
-						myCombineNumber = System.Convert.ToInt16(tokens[i].Substring(2, 6).Trim());
+						myCombineNumber = System.Convert.ToInt16(tokens[i].PadRight(8).Substring(2, 6).Trim());
 					}
 				}
 
@@ -387,11 +386,11 @@ namespace Hec1HCAreaTool140Console
 				{
 					if (tokens[i].Substring(0, 2) == "KK")
 					{
-						myDivName = tokens[i].Substring(2, 6).Trim();
+						myDivName = tokens[i].PadRight(8).Substring(2, 6).Trim();
 					}
 					else if (tokens[i].Substring(0, 2) == "DT")
 					{
-						myDivID = tokens[i].Substring(2, 6).Trim();
+						myDivID = tokens[i].PadRight(8).Substring(2, 6).Trim();
 					}
 				}
 
@@ -454,11 +453,11 @@ namespace Hec1HCAreaTool140Console
 				{
 					if (tokens[i].Substring(0, 2) == "KK")
 					{
-						myDivName = tokens[i].Substring(2, 6).Trim();
+						myDivName = tokens[i].PadRight(8).Substring(2, 6).Trim();
 					}
 					else if (tokens[i].Substring(0, 2) == "DR")
 					{
-						myDivID = tokens[i].Substring(2, 6).Trim();
+						myDivID = tokens[i].PadRight(8).Substring(2, 6).Trim();
 					}
 				}
 
@@ -477,9 +476,9 @@ namespace Hec1HCAreaTool140Console
                 errorLogger.errorLogFileWriter(myPath, errorMsg);
 
 
-                // A retrieval with no matching diversion stops the whole run, after the message is
-                // logged.
-                Environment.Exit(0);
+                // A retrieval with no matching diversion stops the whole run with exit code 1, after
+                // the message is logged.
+                Environment.Exit(1);
 
             }
             else

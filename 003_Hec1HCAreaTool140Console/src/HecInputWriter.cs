@@ -75,10 +75,10 @@ namespace Hec1HCAreaTool140Console
 					if (myInputRecords[i].ToString().Length > 1)
 					{
 						// The HC card keeps only its first 8 characters (card code plus NQ field),
-						// which drops the old area so it can be written again later. The line must
-						// be at least 8 characters long.
+						// which drops the old area so it can be written again later. A shorter line
+						// is padded with blanks to 8 characters.
 						if (myInputRecords[i].ToString().Substring(0, 2) == "HC")
-							sw.WriteLine(myInputRecords[i].ToString().Substring(0, 8));
+							sw.WriteLine(myInputRecords[i].ToString().PadRight(8).Substring(0, 8));
 						else
 							sw.WriteLine(myInputRecords[i].ToString());
 					}
@@ -232,7 +232,7 @@ namespace Hec1HCAreaTool140Console
 				{
 					if (j.Key.ToString() == key)
 					{
-						val = j.Value.ToString();
+						val = Convert.ToString(j.Value, System.Globalization.CultureInfo.InvariantCulture);
 						break;
 					}
 				}
@@ -278,7 +278,7 @@ namespace Hec1HCAreaTool140Console
 					{
 						// The most recent KK name is used for the HC card that follows it in the
 						// same block.
-						combineName = myInputRecords[i].ToString().Substring(2, 6).Trim();
+						combineName = myInputRecords[i].ToString().PadRight(8).Substring(2, 6).Trim();
 						// Directly write KK card to the new input file
 						sw.WriteLine(myInputRecords[i].ToString());
 					}
@@ -287,7 +287,7 @@ namespace Hec1HCAreaTool140Console
 						// Get the new combine area
 						myOutCombine = this.GetCombineArea(combineName).PadLeft(8);
 						// Replace the HC card message by new combine area
-						sw.WriteLine(myInputRecords[i].ToString().Substring(0, 8) + myOutCombine);
+						sw.WriteLine(myInputRecords[i].ToString().PadRight(8).Substring(0, 8) + myOutCombine);
 					}
 				}
 			}

@@ -131,10 +131,9 @@ namespace Hec1HCAreaTool140Console
 				}
 
 				// Reads two characters ahead so the block ends before the next KK, ZZ or EC card
-				// without consuming that whole line.
-				reader.Read(KKLetter,0,2);
-				newLine=new string(KKLetter);
-				if (newLine=="KK" || newLine=="ZZ" || newLine=="EC")
+				// without consuming that whole line, or at the end of the file.
+				newLine=new string(KKLetter,0,reader.Read(KKLetter,0,2));
+				if (newLine=="KK" || newLine=="ZZ" || newLine=="EC" || newLine=="")
 					bFound=true;
 			}
 
@@ -150,6 +149,8 @@ namespace Hec1HCAreaTool140Console
 					valid=CheckDiversions(str, ref lineNumber);
 				else if (type==HydroType.Retrieval)
 					valid=CheckRetrievals(str, ref lineNumber);
+				else
+					lineNumber=lineNumber+(StringSplitor(str,"\r\n").Length-1);
 				// Hands a following KK block to a recursive call, so a long model nests one call
 				// per block.
 				if (line.Length>1)
@@ -176,9 +177,9 @@ namespace Hec1HCAreaTool140Console
 				if (comment[i].Length>1)
 				{
 					if (comment[i].Substring(0,2)=="KK")
-						basinID=comment[i].Substring(2,6).Trim();
+						basinID=comment[i].PadRight(8).Substring(2,6).Trim();
 					else if (comment[i].Substring(0,2)=="BA")
-						areaID=comment[i].Substring(2,6).Trim();
+						areaID=comment[i].PadRight(8).Substring(2,6).Trim();
 				}
 				beginLineNumber++;
 				if (basinID!="" && areaID!="")
@@ -236,7 +237,7 @@ namespace Hec1HCAreaTool140Console
 			for (int i=0; i<comment.Length-1;i++)
 			{
 				if (comment[i].Length>1 && comment[i].Substring(0,2)=="KK")
-						routeID=comment[i].Substring(2,6).Trim();
+						routeID=comment[i].PadRight(8).Substring(2,6).Trim();
 
 				beginLineNumber++;
 				if (routeID!="")
@@ -285,9 +286,9 @@ namespace Hec1HCAreaTool140Console
 				if (comment[i].Length>1)
 				{
 					if (comment[i].Substring(0,2)=="KK")
-						combID=comment[i].Substring(2,6).Trim();
+						combID=comment[i].PadRight(8).Substring(2,6).Trim();
 					else if (comment[i].Substring(0,2)=="HC")
-						numID=comment[i].Substring(2,6).Trim();
+						numID=comment[i].PadRight(8).Substring(2,6).Trim();
 				}
 				beginLineNumber++;
 				if (combID!="" && numID!="")
@@ -345,9 +346,9 @@ namespace Hec1HCAreaTool140Console
 				if (comment[i].Length>1)
 				{
 					if (comment[i].Substring(0,2)=="KK")
-						divertName=comment[i].Substring(2,6).Trim();
+						divertName=comment[i].PadRight(8).Substring(2,6).Trim();
 					else if (comment[i].Substring(0,2)=="DT")
-						divertID=comment[i].Substring(2,6).Trim();
+						divertID=comment[i].PadRight(8).Substring(2,6).Trim();
 				}
 				beginLineNumber++;
 				if (divertName!="" && divertID!="")
@@ -407,9 +408,9 @@ namespace Hec1HCAreaTool140Console
 				if (comment[i].Length>1)
 				{
 					if (comment[i].Substring(0,2)=="KK")
-						retrievalName=comment[i].Substring(2,6).Trim();
+						retrievalName=comment[i].PadRight(8).Substring(2,6).Trim();
 					else if (comment[i].Substring(0,2)=="DR")
-						retrievalID=comment[i].Substring(2,6).Trim();
+						retrievalID=comment[i].PadRight(8).Substring(2,6).Trim();
 				}
 				beginLineNumber++;
 				if (retrievalName!="" && retrievalID!="")

@@ -62,6 +62,11 @@ public class HecToolTests
         Assert.Contains("Enter 'Y' to agree", output);
         AssertResults(model);
 
+        model = Write(Model.Replace("HC     2\nKKRET", "HC 2\nKKRET"));
+        Run("", "Y\n" + model + "\nN\nN\nN\n");
+        var hc = File.ReadAllLines(model.Replace("model.dat", "model-new.dat")).Where(l => l.StartsWith("HC")).ToArray();
+        Assert.Equal(new[] { "HC     2     3.5", "HC 2           4", "HC     2       4" }, hc);
+
         Assert.DoesNotContain("Enter the full path", Run("", "N\n"));
         Assert.Contains("Input file specified not found. Try again.", Run("", "Y\n" + model + ".missing\n\n"));
     }
@@ -69,6 +74,7 @@ public class HecToolTests
     [Theory]
     [InlineData("KKA2\nBA  2.0\n", "KKA1\nBA  2.0\n", "already exists somewhere before")]
     [InlineData("ZZ\n", "EC\n", "The ZZ card is missing")]
+    [InlineData("ZZ\n", "", "The ZZ card is missing")]
     [InlineData("ID  TEST MODEL\n", "ID  TEST MODEL" + "                                                                              x\n", "exceeds the 81 characters")]
     [InlineData("BA  0.5\n", "BA\n", "The area of Basin A3 is missing")]
     [InlineData("DR  D1\n", "DR  D9\n", "There is no Diversion D9 upstream of Retrieval RET")]
