@@ -41,6 +41,7 @@ namespace ReadDeli
                 int blen = resultEncoding.GetBytes(chbuf, 0, len, bbuf, 0);
                 tempfs.Write(bbuf, 0, blen);
             }
+            sr.Close();
             tempfs.Close();
             fs = new FileStream(TEMPFILE, FileMode.Open);
         }
@@ -86,18 +87,19 @@ namespace ReadDeli
         }
         /// <summary>
         /// Only moves back within the current or the previous buffer: if the saved position is past
-        /// the current start, a refill happened since then, so the stream steps back one full
-        /// buffer and reloads it.
+        /// the current start, a refill happened since then, so the stream steps back over the
+        /// current buffer and one full buffer, and reloads the previous one. count + start is the
+        /// number of bytes in the buffer.
         /// </summary>
         public void SetPosition(int newStart)
         {
             if (newStart > start)
             {
-                fs.Position -= BUFSIZE;
+                fs.Position -= count + start + BUFSIZE;
                 FillBuffer();
             }
+            count += start - newStart;
             start = newStart;
-            count = BUFSIZE - newStart;
         }
         /// <summary>
         /// Returns the field length, or EOF when nothing is left, and records the byte that ended

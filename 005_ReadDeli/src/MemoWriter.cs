@@ -46,13 +46,14 @@ namespace ReadDeli
         }
         /// <summary>
         /// Puts the next free block number into the first header word, which WriteHeader left at
-        /// zero.
+        /// zero, and closes the file.
         /// </summary>
         public void CloseFile()
         {
             int idx = (int)Position / BLOCKSIZE;
             Position = 0;
             WriteIntBigEndian(idx);
+            Close();
         }
     }
 }

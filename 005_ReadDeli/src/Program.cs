@@ -57,13 +57,13 @@ namespace ReadDeli {
             }
         }
         /// <summary>
-        /// Keeps letters and digits only, prefixes an underscore when the raw name starts with a
+        /// Keeps letters and digits only, prefixes an underscore when what is kept starts with a
         /// digit, and cuts to 10 characters.
         /// </summary>
         string FormatFieldName(string fname)
         {
             var fexp = Regex.Replace(fname.ToUpper(), @"[^A-Z0-9]", "");
-            if (Char.IsDigit(fname[0]))
+            if (fexp != "" && Char.IsDigit(fexp[0]))
                 fexp = "_" + fexp;
             if (fexp.Length > MAXFNAME)
                 fexp = fexp.Substring(0, MAXFNAME);
@@ -77,7 +77,7 @@ namespace ReadDeli {
         {
             for (int i = 0; i < FieldCount; i++)
             {
-                if (String.IsNullOrWhiteSpace(fields[i].Name))
+                if (String.IsNullOrWhiteSpace(fields[i].Name) || FormatFieldName(fields[i].Name) == "")
                     fields[i].Name = "F" + (i + 1); // 空白欄名
                 else
                     fields[i].Name = FormatFieldName(fields[i].Name);    // 轉換欄名

@@ -49,6 +49,24 @@ public class ReadDeliTests
         Assert.Equal(" Smith, J said \"hi\" x ", Record(dbf, 0, Encoding.ASCII));
         Assert.Equal(" Lee      plain     y ", Record(dbf, 1, Encoding.ASCII));
         Assert.Equal(0x1A, dbf[dbf.Length - 1]);
+
+        Run("名稱,城市\r\n\"Smith\" J,Oslo\r\nLee,Rome\r\n", new UTF8Encoding(false), "in.csv 1 44 34 out");
+        dbf = Dbf();
+        Assert.Equal(2, BitConverter.ToInt32(dbf, 4));
+        Assert.Equal(new[] { "F1", "F2" }, Enumerable.Range(0, 2).Select(i => Field(dbf, i)));
+        Assert.Equal(new[] { " \"Smith\" J Oslo ", " Lee       Rome " }, new[] { Record(dbf, 0, Encoding.ASCII), Record(dbf, 1, Encoding.ASCII) });
+    }
+
+    [Fact]
+    public void BadlyQuotedFieldAcrossTheBufferEnd()
+    {
+        // The opening quote is byte 65530, so the field runs on into the second 64 KiB buffer.
+        var lines = Enumerable.Repeat(new string('x', 100), 642).Concat(new[] { new string('x', 41), "\"abcdefghij\" k", "last" });
+        Run("a\r\n" + string.Join("\r\n", lines) + "\r\n", Encoding.ASCII, "in.csv 1 44 34 out");
+        var dbf = Dbf();
+        Assert.Equal(645, BitConverter.ToInt32(dbf, 4));
+        Assert.Equal(" \"abcdefghij\" k" + new string(' ', 87), Record(dbf, 643, Encoding.ASCII));
+        Assert.Equal(" last" + new string(' ', 97), Record(dbf, 644, Encoding.ASCII));
     }
 
     [Fact]
