@@ -728,7 +728,10 @@ Public Class MapForm
             Print(pLogFile, ControlChars.Lf)
             FileClose(pLogFile)
         End If
+        ' The log is closed and the run ends here, so no caller goes on after a checked mistake.
+        pLog(3, "")
         Application.Exit()
+        End
     End Sub
 
 

@@ -95,10 +95,10 @@ Public Class MapFormJobTests
         Assert.True(File.Exists(Path.Combine(dir, "result.dbf")))
     End Sub
 
-    ''' <summary>Runs the job and checks that it logs the line and writes Tatuk_Fail.txt.</summary>
+    ''' <summary>Runs the job and checks that it ends the log with the line and writes Tatuk_Fail.txt.</summary>
     Sub AssertFails(logLine As String, ParamArray lines As String())
         File.Delete(Path.Combine(dir, "Tatuk_Fail.txt"))
-        Assert.Contains(logLine, RunJob(lines))
+        Assert.EndsWith(logLine & vbCrLf, RunJob(lines))
         Assert.True(File.Exists(Path.Combine(dir, "Tatuk_Fail.txt")))
     End Sub
 
