@@ -674,7 +674,6 @@ CleanUp:
         pFinalTopoOp.ConstructUnion(DirectCast(pBag, IEnumGeometry))
         ' Snapping rounds the union to pSpatialRef's grid before it is returned.
         pOutGeometry.SnapToSpatialReference()
-60:
         ConstructUnionNorbelor = pOutGeometry
         m_CLogMessage.CallingFunction = "solbeZa.ConstructUnionNorbelor"
         m_CLogMessage.LogMessageNew("Leaving")
