@@ -131,13 +131,13 @@ namespace ReadDeli
                         if (ch != lquot)
                         {
                             SetPosition(pos);
-                            return ReadField(buffer, index, (byte)0);
+                            return ReadField(buffer, index, 0);
                         }
                     }
                     if (ch == EOF)
                     {
                         SetPosition(pos);
-                        return ReadField(buffer, index, (byte)0);
+                        return ReadField(buffer, index, 0);
                     }
                     buffer[ix++] = (byte)ch;
                 }

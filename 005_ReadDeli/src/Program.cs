@@ -29,7 +29,7 @@ namespace ReadDeli {
         {
             int len;
             var ix = 0;
-            while ((len = reader.ReadField(writeBuf, 0, Quot)) != -1)
+            while ((len = reader.ReadField(writeBuf, 0, Quot)) != FileReader.EOF)
             {
                 if (store)
                     fields[ix++].Name = Encoding.Default.GetString(writeBuf, 0, len);  // 欄名
@@ -44,7 +44,7 @@ namespace ReadDeli {
         void ReadLens()
         {
             int len; var ix = 0;
-            while ((len = reader.ReadField(writeBuf, 0, Quot)) != -1)
+            while ((len = reader.ReadField(writeBuf, 0, Quot)) != FileReader.EOF)
             {
                 if (ix == 0) headerInfo.NumRecords++;
                 fields[ix].Length = Math.Max(fields[ix].Length, len);
@@ -89,8 +89,7 @@ namespace ReadDeli {
                 {
                     var suffix = "" + (nr++);
                     int len = Math.Min(fields[i].Name.Length, MAXFNAME - suffix.Length);
-                    suffix = fields[i].Name.Substring(0, len) + suffix;
-                    fields[i].Name = suffix;
+                    fields[i].Name = fields[i].Name.Substring(0, len) + suffix;
                 }
             }
         }
@@ -113,7 +112,7 @@ namespace ReadDeli {
                 }
                 else
                 {
-                    fields[i].Length = 4;
+                    fields[i].Length = MEMOLEN;
                     fields[i].Type = 'M';
                     headerInfo.Flags = MEMOFLAG;
                 }
