@@ -751,7 +751,7 @@ Public Class MapForm
     '----------------------------------------------------------------------------------------------
     Public Sub CheckInputFiles(ByVal fileCode As Integer)
         'fileCode 0 means check mapsPath file
-        If fileCode = 0 Then
+        If fileCode = DDMSmapfile Then
             ' FileExists returns a Boolean, so comparing it with 0 tests for False. A missing file
             ' flags the error and writes the fail marker.
             If My.Computer.FileSystem.FileExists(mapsPath) = 0 Then
@@ -764,7 +764,7 @@ Public Class MapForm
         End If
 
         'fileCode 1 means check result file
-        If fileCode = 1 Then
+        If fileCode = DDMSresult Then
             If My.Computer.FileSystem.FileExists(inpPathResultsFile) = 0 Then
                 pLog(2, "- Results file path could not be found")
                 processError = True
@@ -775,7 +775,7 @@ Public Class MapForm
         End If
 
         'fileCode 2 means check parent file
-        If fileCode = 2 Then
+        If fileCode = DDMSparent Then
             If My.Computer.FileSystem.FileExists(inpPathParentFile) = 0 Then
                 pLog(2, "- Parent file path could not be found")
                 processError = True
@@ -786,7 +786,7 @@ Public Class MapForm
         End If
 
         'fileCode 3 means check child file
-        If fileCode = 3 Then
+        If fileCode = DDMSchild Then
             ' Only the first child path is checked here.
             If My.Computer.FileSystem.FileExists(inpPathChild1File) = 0 Then
                 pLog(2, "- Child file path could not be found")
