@@ -2384,7 +2384,7 @@ Err_Renamed:
             pSegColl = DirectCast(pPolyline1, ISegmentCollection)
             For intPointLoop = 0 To pSegColl.SegmentCount - 1
                 pPolyline2 = New Polyline
-                pGeometry = DirectCast(pPolyline2, IGeometry)
+                pGeometry = pPolyline2
                 pGeometry.SpatialReference = pPolyline1.SpatialReference
                 pSeg = pSegColl.Segment(intPointLoop)
                 pSegColl2 = DirectCast(pPolyline2, ISegmentCollection)
