@@ -57,7 +57,7 @@ namespace Hec1HCAreaTool140Console
 		private int[] GetIndex(string line)
 		{
 			int[] colindex=new int[7];
-			int[] index=new int[4];
+			int[] index=new int[COLUMNS];
 
 			// Each search starts just past the previous comma, so a missing comma yields -1 and
 			// later searches restart from index 0.
